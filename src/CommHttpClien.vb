@@ -573,15 +573,16 @@ Friend Class CommHttpClien
 
     ''' <summary>
     ''' Shared and stored in ServicePointManager, so it applies to all instances and every HTTPS
-    ''' request in the process.
+    ''' request in the process. True accepts the server's certificate whatever its errors, False
+    ''' restores the normal check.
     ''' </summary>
     Friend Shared Property HttpsCertErrIgnore As Boolean
         Get
-            Return IsNothing(ServicePointManager.ServerCertificateValidationCallback)
+            Return Not IsNothing(ServicePointManager.ServerCertificateValidationCallback)
         End Get
         Set
             If Value Then
-                ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(Function(sender As Object, cert As X509Certificate, chain As X509Chain, sslerror As SslPolicyErrors) sslerror = SslPolicyErrors.None)
+                ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(Function(sender As Object, cert As X509Certificate, chain As X509Chain, sslerror As SslPolicyErrors) True)
             Else
                 ServicePointManager.ServerCertificateValidationCallback = Nothing
             End If

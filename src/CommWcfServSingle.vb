@@ -203,7 +203,7 @@ Friend Class CommWcfServSingle
             While moHost.State = CommunicationState.Opened
                 ' The one-second timeout lets the loop notice within about a second that the
                 ' host has left the Opened state.
-                If ReadDone.WaitOne(1000) Then
+                If ReadDone.WaitOne(1000) AndAlso moHost.State = CommunicationState.Opened Then
                     moHost.Wcf_ReceivedData(Me, Encoding.UTF8.GetBytes(RecString))
                 End If
             End While
@@ -299,6 +299,31 @@ Friend Class CommWcfServSingle
         Catch ex As Exception
             Return False
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Opens the duplex service at net.tcp://HostAddr:HostPort/HostUri, after registering the
+    ''' address first when asked to.
+    ''' </summary>
+    Public Function WcfHostOpen(ByVal pbAutomaticSelfRegister As Boolean) As Boolean
+        If pbAutomaticSelfRegister Then WcfHostRegister()
+        wcfSelfHost = New WcfServiceHost(GetType(WcfConnection), New Uri(WcfAddress(msHostAddr, miHostPort, msHostUri)))
+        wcfSelfHost.AddServiceEndpoint(GetType(IWcf), WcfBinding(miHostOpenSendCloseTimeOut), String.Empty)
+        wcfSelfHost.Open()
+        Return wcfSelfHost.State = CommunicationState.Opened
+    End Function
+
+    Friend Shared Function WcfAddress(ByVal psHostAddr As String, ByVal piHostPort As Integer, ByVal psHostUri As String) As String
+        Return "net.tcp://" & psHostAddr & ":" & piHostPort & psHostUri
+    End Function
+
+    ''' <summary>
+    ''' The binding host and client share; piOpenSendCloseTimeOut holds open, send and close in ms.
+    ''' </summary>
+    Friend Shared Function WcfBinding(ByVal piOpenSendCloseTimeOut As Integer()) As NetTcpBinding
+        Return New NetTcpBinding With {.OpenTimeout = TimeSpan.FromMilliseconds(piOpenSendCloseTimeOut(0)),
+                                       .SendTimeout = TimeSpan.FromMilliseconds(piOpenSendCloseTimeOut(1)),
+                                       .CloseTimeout = TimeSpan.FromMilliseconds(piOpenSendCloseTimeOut(2))}
     End Function
 
     Public Function WcfHostClose() As Boolean

@@ -1,0 +1,164 @@
+Imports System.IO
+Imports System.Net
+Imports System.Runtime.InteropServices
+Imports Xunit
+
+''' <summary>
+''' Host and clients on 127.0.0.1 and a free port. The host's session slots are shared by the
+''' whole process, so every test closes what it opened.
+''' </summary>
+Public Class WcfTests
+    Implements IDisposable
+
+    Private ReadOnly msPort As String
+    Private ReadOnly moHost As New Ifc8WcfServClass
+    Private ReadOnly moHostStates As New Concurrent.ConcurrentQueue(Of Object)
+    Private ReadOnly moHostReceived As New Concurrent.ConcurrentQueue(Of String)
+
+    Public Sub New()
+        Dim loFree As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        loFree.Start()
+        msPort = CType(loFree.LocalEndpoint, IPEndPoint).Port.ToString()
+        loFree.Stop()
+        AddHandler moHost.OnChangeState, Sub(s) moHostStates.Enqueue(s)
+        AddHandler moHost.OnReceived, Sub(ByRef b) moHostReceived.Enqueue(b)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        moHost.HostClose()
+    End Sub
+
+    Private Function NewClient(poStates As Concurrent.ConcurrentQueue(Of Object), poReceived As Concurrent.ConcurrentQueue(Of String)) As Ifc8WcfClienClass
+        Dim loClient As New Ifc8WcfClienClass
+        AddHandler loClient.OnChangeState, Sub(s) poStates.Enqueue(s)
+        AddHandler loClient.OnReceived, Sub(ByRef b) poReceived.Enqueue(b)
+        Assert.True(loClient.Init(New Object() {"127.0.0.1", msPort, "5000", "3000", "1000", "", "", "", ""}))
+        Assert.True(loClient.ClienInit())
+        Return loClient
+    End Function
+
+    Private Sub OpenHost(Optional psFastSend As String = "N")
+        Assert.True(moHost.Init(New Object() {"127.0.0.1", msPort, "5000", "3000", "1000", psFastSend}))
+        Assert.True(moHost.HostOpen(False))
+    End Sub
+
+    <Fact>
+    Public Sub InitTakesTheConfigArray()
+        Assert.True(moHost.Init(New Object() {"local", "8123", "1000", "2000", "3000", "N"}))
+        Assert.Equal("LocalHost", moHost.HostAddr)
+        Assert.Equal(8123, moHost.HostPort)
+        Assert.False(moHost.Init(New Object() {"", "8123", "", "", "", ""}))
+        Assert.False(moHost.Init(New Object() {"127.0.0.1", "port", "", "", "", ""}))
+
+        Dim loClient As New Ifc8WcfClienClass
+        Assert.True(loClient.Init(New Object() {"LOCAL", "8124", "1000", "2000", "3000", "user", "pwd", "dom", "http://+:8125/x"}))
+        Assert.Equal("LocalHost", loClient.HostAddr)
+        Assert.Equal(8124, loClient.HostPort)
+        Assert.False(loClient.Init(New Object() {"", "x", "", "", "", "", "", "", ""}))
+    End Sub
+
+    <Fact>
+    Public Sub ClientConnectsToTheHost()
+        OpenHost()
+        Assert.Equal(-1, moHost.HostState())
+        Dim loStates As New Concurrent.ConcurrentQueue(Of Object)
+        Dim loClient = NewClient(loStates, New Concurrent.ConcurrentQueue(Of String))
+        Assert.Equal(-2, loClient.ClienState())
+
+        Dim liIdx As Integer = -1
+        Assert.True(loClient.ClienConnect(liIdx))
+        Assert.Equal(0, liIdx)
+        Assert.Equal({True}, loStates.ToArray())
+        Assert.True(SerialTests.WaitFor(Function() moHostStates.Contains(True)))
+        Assert.Equal(0, moHost.HostState())
+        Assert.Equal(0, loClient.ClienState())
+
+        Assert.True(loClient.ClienClose())
+        Assert.Equal({True, False}, loStates.ToArray())
+        Assert.Equal(-2, loClient.ClienState())
+        Assert.True(SerialTests.WaitFor(Function() moHostStates.Contains(False)))
+        Assert.Equal(-1, moHost.HostState())
+    End Sub
+
+    <Fact>
+    Public Sub DataGoesBothWaysWithAndWithoutFastSend()
+        For Each lsFastSend As String In {"N", "Y"}
+            OpenHost(lsFastSend)
+            Dim loReceived As New Concurrent.ConcurrentQueue(Of String)
+            Dim loClient = NewClient(New Concurrent.ConcurrentQueue(Of Object), loReceived)
+            Assert.True(loClient.ClienConnect(0))
+            Assert.True(SerialTests.WaitFor(Function() moHost.HostState() = 0))
+
+            Assert.True(loClient.SendData("x" & lsFastSend))
+            Assert.True(SerialTests.WaitFor(Function() moHostReceived.Contains("x" & lsFastSend)))
+            ' Without FastSend the host waits for the client's answer, which Mono's WCF never
+            ' hands back to a host: there SendData fails after a minute, and the text arrives.
+            Dim loSend = Task.Run(Function() moHost.SendData("y" & lsFastSend))
+            Assert.True(SerialTests.WaitFor(Function() loReceived.Contains("y" & lsFastSend)))
+            Assert.True(SerialTests.WaitFor(Function() loSend.IsCompleted, 70000))
+            If lsFastSend = "Y" Then Assert.True(loSend.Result)
+            loClient.ClienClose()
+            moHost.HostClose()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SecondClientClosesTheFirst()
+        OpenHost()
+        Dim loFirstStates As New Concurrent.ConcurrentQueue(Of Object)
+        Dim loFirst = NewClient(loFirstStates, New Concurrent.ConcurrentQueue(Of String))
+        Assert.True(loFirst.ClienConnect(0))
+        Assert.True(SerialTests.WaitFor(Function() moHost.HostState() = 0))
+
+        Dim loSecond = NewClient(New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String))
+        Dim liIdx As Integer
+        Assert.True(loSecond.ClienConnect(liIdx))
+        Assert.Equal(1, liIdx)
+        Assert.True(SerialTests.WaitFor(Function() moHostStates.OfType(Of COMException).Any()))
+        Assert.Equal(&H800400A1, moHostStates.OfType(Of COMException).First().ErrorCode)
+        Assert.True(SerialTests.WaitFor(Function() loFirstStates.Contains(False)))
+        Assert.Equal(-2, loFirst.ClienState())
+        Assert.Equal(0, loSecond.ClienState())
+        loSecond.ClienClose()
+        loFirst.ClienClose()
+    End Sub
+
+    <Fact>
+    Public Sub HostCloseClosesTheClient()
+        OpenHost()
+        Dim loStates As New Concurrent.ConcurrentQueue(Of Object)
+        Dim loClient = NewClient(loStates, New Concurrent.ConcurrentQueue(Of String))
+        Assert.True(loClient.ClienConnect(0))
+        Assert.True(SerialTests.WaitFor(Function() moHost.HostState() = 0))
+
+        Assert.True(moHost.HostClose())
+        Assert.Equal(-2, moHost.HostState())
+        Assert.True(SerialTests.WaitFor(Function() loStates.Contains(False)))
+        Assert.Equal(-2, loClient.ClienState())
+        Assert.True(loClient.ClienClose())
+    End Sub
+
+    <Fact>
+    Public Sub RegisterReservesTheAddresses()
+        Dim lsAcl As String = Path.GetTempFileName()
+        Environment.SetEnvironmentVariable("NETSH_URLACL", lsAcl)
+        Try
+            Assert.True(moHost.Init(New Object() {"local", msPort, "", "", "", ""}))
+            Assert.True(moHost.HostRegister())
+            Dim loClient As New Ifc8WcfClienClass
+            Assert.False(loClient.ClienRegister())
+            loClient.Init(New Object() {"local", msPort, "", "", "", "", "", "", "http://127.0.0.1:" & msPort & "/client"})
+            Assert.True(loClient.ClienRegister())
+            Assert.Equal({"http://+:" & msPort & "/Ifc/WcfCommService Everyone", "http://127.0.0.1:" & msPort & "/client Everyone"}, File.ReadAllLines(lsAcl))
+
+            moHost.HostAddr = "bad host"
+            Assert.False(moHost.HostRegister())
+            loClient.Init(New Object() {"local", msPort, "", "", "", "", "", "", "http://bad host/"})
+            Assert.False(loClient.ClienRegister())
+            Assert.Equal(2, File.ReadAllLines(lsAcl).Length)
+        Finally
+            Environment.SetEnvironmentVariable("NETSH_URLACL", Nothing)
+            File.Delete(lsAcl)
+        End Try
+    End Sub
+End Class
