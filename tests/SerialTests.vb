@@ -29,15 +29,6 @@ Public Class SerialTests
         Directory.Delete(msDir, True)
     End Sub
 
-    Friend Shared Function WaitFor(poCondition As Func(Of Boolean), Optional piMs As Integer = 5000) As Boolean
-        Dim ldEnd As Date = Date.Now.AddMilliseconds(piMs)
-        While Not poCondition()
-            If Date.Now > ldEnd Then Return False
-            Thread.Sleep(10)
-        End While
-        Return True
-    End Function
-
     <Fact>
     Public Sub AvailablePortsAreTheMachinesPorts()
         Assert.Equal(IO.Ports.SerialPort.GetPortNames(), moCom.AvailablePorts)

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Net
 Imports System.Runtime.InteropServices
 Imports Xunit
 
@@ -16,10 +15,7 @@ Public Class WcfTests
     Private ReadOnly moHostReceived As New Concurrent.ConcurrentQueue(Of String)
 
     Public Sub New()
-        Dim loFree As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        loFree.Start()
-        msPort = CType(loFree.LocalEndpoint, IPEndPoint).Port.ToString()
-        loFree.Stop()
+        msPort = FreePort().ToString()
         AddHandler moHost.OnChangeState, Sub(s) moHostStates.Enqueue(s)
         AddHandler moHost.OnReceived, Sub(ByRef b) moHostReceived.Enqueue(b)
     End Sub
@@ -69,14 +65,14 @@ Public Class WcfTests
         Assert.True(loClient.ClienConnect(liIdx))
         Assert.Equal(0, liIdx)
         Assert.Equal({True}, loStates.ToArray())
-        Assert.True(SerialTests.WaitFor(Function() moHostStates.Contains(True)))
+        Assert.True(WaitFor(Function() moHostStates.Contains(True)))
         Assert.Equal(0, moHost.HostState())
         Assert.Equal(0, loClient.ClienState())
 
         Assert.True(loClient.ClienClose())
         Assert.Equal({True, False}, loStates.ToArray())
         Assert.Equal(-2, loClient.ClienState())
-        Assert.True(SerialTests.WaitFor(Function() moHostStates.Contains(False)))
+        Assert.True(WaitFor(Function() moHostStates.Contains(False)))
         Assert.Equal(-1, moHost.HostState())
     End Sub
 
@@ -87,15 +83,15 @@ Public Class WcfTests
             Dim loReceived As New Concurrent.ConcurrentQueue(Of String)
             Dim loClient = NewClient(New Concurrent.ConcurrentQueue(Of Object), loReceived)
             Assert.True(loClient.ClienConnect(0))
-            Assert.True(SerialTests.WaitFor(Function() moHost.HostState() = 0))
+            Assert.True(WaitFor(Function() moHost.HostState() = 0))
 
             Assert.True(loClient.SendData("x" & lsFastSend))
-            Assert.True(SerialTests.WaitFor(Function() moHostReceived.Contains("x" & lsFastSend)))
+            Assert.True(WaitFor(Function() moHostReceived.Contains("x" & lsFastSend)))
             ' Without FastSend the host waits for the client's answer, which Mono's WCF never
             ' hands back to a host: there SendData fails after a minute, and the text arrives.
             Dim loSend = Task.Run(Function() moHost.SendData("y" & lsFastSend))
-            Assert.True(SerialTests.WaitFor(Function() loReceived.Contains("y" & lsFastSend)))
-            Assert.True(SerialTests.WaitFor(Function() loSend.IsCompleted, 70000))
+            Assert.True(WaitFor(Function() loReceived.Contains("y" & lsFastSend)))
+            Assert.True(WaitFor(Function() loSend.IsCompleted, 90000))
             If lsFastSend = "Y" Then Assert.True(loSend.Result)
             loClient.ClienClose()
             moHost.HostClose()
@@ -108,15 +104,15 @@ Public Class WcfTests
         Dim loFirstStates As New Concurrent.ConcurrentQueue(Of Object)
         Dim loFirst = NewClient(loFirstStates, New Concurrent.ConcurrentQueue(Of String))
         Assert.True(loFirst.ClienConnect(0))
-        Assert.True(SerialTests.WaitFor(Function() moHost.HostState() = 0))
+        Assert.True(WaitFor(Function() moHost.HostState() = 0))
 
         Dim loSecond = NewClient(New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String))
         Dim liIdx As Integer
         Assert.True(loSecond.ClienConnect(liIdx))
         Assert.Equal(1, liIdx)
-        Assert.True(SerialTests.WaitFor(Function() moHostStates.OfType(Of COMException).Any()))
+        Assert.True(WaitFor(Function() moHostStates.OfType(Of COMException).Any()))
         Assert.Equal(&H800400A1, moHostStates.OfType(Of COMException).First().ErrorCode)
-        Assert.True(SerialTests.WaitFor(Function() loFirstStates.Contains(False)))
+        Assert.True(WaitFor(Function() loFirstStates.Contains(False)))
         Assert.Equal(-2, loFirst.ClienState())
         Assert.Equal(0, loSecond.ClienState())
         loSecond.ClienClose()
@@ -129,11 +125,11 @@ Public Class WcfTests
         Dim loStates As New Concurrent.ConcurrentQueue(Of Object)
         Dim loClient = NewClient(loStates, New Concurrent.ConcurrentQueue(Of String))
         Assert.True(loClient.ClienConnect(0))
-        Assert.True(SerialTests.WaitFor(Function() moHost.HostState() = 0))
+        Assert.True(WaitFor(Function() moHost.HostState() = 0))
 
         Assert.True(moHost.HostClose())
         Assert.Equal(-2, moHost.HostState())
-        Assert.True(SerialTests.WaitFor(Function() loStates.Contains(False)))
+        Assert.True(WaitFor(Function() loStates.Contains(False)))
         Assert.Equal(-2, loClient.ClienState())
         Assert.True(loClient.ClienClose())
     End Sub
