@@ -129,6 +129,7 @@ Public Class WcfTests
 
         Assert.True(moHost.HostClose())
         Assert.Equal(-2, moHost.HostState())
+        Assert.Empty(moHostReceived)
         Assert.True(WaitFor(Function() loStates.Contains(False)))
         Assert.Equal(-2, loClient.ClienState())
         Assert.True(loClient.ClienClose())
@@ -140,7 +141,8 @@ Public Class WcfTests
         Environment.SetEnvironmentVariable("NETSH_URLACL", lsAcl)
         Try
             Assert.True(moHost.Init(New Object() {"local", msPort, "", "", "", ""}))
-            Assert.True(moHost.HostRegister())
+            ' HostOpen(True) registers the address before it opens.
+            Assert.True(moHost.HostOpen(True))
             Dim loClient As New Ifc8WcfClienClass
             Assert.False(loClient.ClienRegister())
             loClient.Init(New Object() {"local", msPort, "", "", "", "", "", "", "http://127.0.0.1:" & msPort & "/client"})
