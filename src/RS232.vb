@@ -172,20 +172,18 @@ Friend Class RS232
                 miReported = liCount
                 moStatusChanged(CommEventConstants.comEvReceive)
             End If
-            If mbCts <> moPort.CtsHolding Then
-                mbCts = Not mbCts
-                moStatusChanged(CommEventConstants.comEvCTS)
-            End If
-            If mbDsr <> moPort.DsrHolding Then
-                mbDsr = Not mbDsr
-                moStatusChanged(CommEventConstants.comEvDSR)
-            End If
-            If mbCd <> moPort.CDHolding Then
-                mbCd = Not mbCd
-                moStatusChanged(CommEventConstants.comEvCD)
-            End If
+            LineWatch(mbCts, moPort.CtsHolding, CommEventConstants.comEvCTS)
+            LineWatch(mbDsr, moPort.DsrHolding, CommEventConstants.comEvDSR)
+            LineWatch(mbCd, moPort.CDHolding, CommEventConstants.comEvCD)
         Finally
             Monitor.Exit(moWatchLock)
         End Try
+    End Sub
+
+    Private Sub LineWatch(ByRef pbLast As Boolean, pbNow As Boolean, piComEvt As CommEventConstants)
+        If pbLast <> pbNow Then
+            pbLast = pbNow
+            moStatusChanged(piComEvt)
+        End If
     End Sub
 End Class

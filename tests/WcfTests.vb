@@ -38,6 +38,13 @@ Public Class WcfTests
         Assert.True(moHost.HostOpen(False))
     End Sub
 
+    Private Function OpenHostAndConnect(psFastSend As String, poStates As Concurrent.ConcurrentQueue(Of Object), poReceived As Concurrent.ConcurrentQueue(Of String)) As Ifc8WcfClienClass
+        OpenHost(psFastSend)
+        OpenHostAndConnect = NewClient(poStates, poReceived)
+        Assert.True(OpenHostAndConnect.ClienConnect(0))
+        Assert.True(WaitFor(Function() moHost.HostState() = 0))
+    End Function
+
     <Fact>
     Public Sub InitTakesTheConfigArray()
         Assert.True(moHost.Init(New Object() {"local", "8123", "1000", "2000", "3000", "N"}))
@@ -79,11 +86,8 @@ Public Class WcfTests
     <Fact>
     Public Sub DataGoesBothWaysWithAndWithoutFastSend()
         For Each lsFastSend As String In {"N", "Y"}
-            OpenHost(lsFastSend)
             Dim loReceived As New Concurrent.ConcurrentQueue(Of String)
-            Dim loClient = NewClient(New Concurrent.ConcurrentQueue(Of Object), loReceived)
-            Assert.True(loClient.ClienConnect(0))
-            Assert.True(WaitFor(Function() moHost.HostState() = 0))
+            Dim loClient = OpenHostAndConnect(lsFastSend, New Concurrent.ConcurrentQueue(Of Object), loReceived)
 
             Assert.True(loClient.SendData("x" & lsFastSend))
             Assert.True(WaitFor(Function() moHostReceived.Contains("x" & lsFastSend)))
@@ -100,11 +104,8 @@ Public Class WcfTests
 
     <Fact>
     Public Sub SecondClientClosesTheFirst()
-        OpenHost()
         Dim loFirstStates As New Concurrent.ConcurrentQueue(Of Object)
-        Dim loFirst = NewClient(loFirstStates, New Concurrent.ConcurrentQueue(Of String))
-        Assert.True(loFirst.ClienConnect(0))
-        Assert.True(WaitFor(Function() moHost.HostState() = 0))
+        Dim loFirst = OpenHostAndConnect("N", loFirstStates, New Concurrent.ConcurrentQueue(Of String))
 
         Dim loSecond = NewClient(New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String))
         Dim liIdx As Integer
@@ -121,11 +122,8 @@ Public Class WcfTests
 
     <Fact>
     Public Sub HostCloseClosesTheClient()
-        OpenHost()
         Dim loStates As New Concurrent.ConcurrentQueue(Of Object)
-        Dim loClient = NewClient(loStates, New Concurrent.ConcurrentQueue(Of String))
-        Assert.True(loClient.ClienConnect(0))
-        Assert.True(WaitFor(Function() moHost.HostState() = 0))
+        Dim loClient = OpenHostAndConnect("N", loStates, New Concurrent.ConcurrentQueue(Of String))
 
         Assert.True(moHost.HostClose())
         Assert.Equal(-2, moHost.HostState())
