@@ -171,7 +171,7 @@ Friend Class CommHttpClien
                 loHttpReq.Timeout = HttpReplyTimeOut
                 loHttpReq.Method = HttpOpenMethode
                 Try
-                    Dim lyRequestBody As Object = Encoding.Default.GetBytes(psBuffer)
+                    Dim lyRequestBody As Object = Encoding.UTF8.GetBytes(psBuffer)
                     If WebRequestSend(RequestHeader, loHttpReq, lyRequestBody) Then
                         lbResult = True
                     End If
@@ -650,7 +650,7 @@ Friend Class CommHttpClien
     Public Event OnReceived(ByVal psBuffer As String, ByVal poComErr As COMException)
     Private Sub OnReceivedData(ByVal byteBuffer() As Byte, ByVal poComErr As COMException)
         If byteBuffer.Length > 0 Then
-            RaiseEvent OnReceived(Encoding.Default.GetString(byteBuffer), poComErr)
+            RaiseEvent OnReceived(Encoding.UTF8.GetString(byteBuffer), poComErr)
         Else
             RaiseEvent OnReceived(String.Empty, poComErr)
         End If

@@ -144,8 +144,6 @@ Friend Class CommWcfServSingle
 
         Public Function ClientSent(ByVal byteBuffer() As Byte) As Boolean Implements IWcf.ClientSent
             ' Incoming bytes are decoded with the system ANSI code page (Encoding.Default).
-            ' HostReceiveData passes the text on as UTF-8 bytes, and wcfSelfHost_WcfReceived
-            ' decodes those bytes with Encoding.Default again.
             RecString = Encoding.Default.GetString(byteBuffer)
             ' ReadDone is auto-reset, so several sets before the receive thread wakes give one
             ' wake-up, and it reads only the latest RecString.
@@ -268,7 +266,7 @@ Friend Class CommWcfServSingle
 
     Public Event Received(ByVal psBuffer As String)
     Private Sub wcfSelfHost_WcfReceived(ByVal poWcfService As Object, ByVal byteBuffer() As Byte) Handles wcfSelfHost.WcfReceived
-        RaiseEvent Received(Encoding.Default.GetString(byteBuffer))
+        RaiseEvent Received(Encoding.UTF8.GetString(byteBuffer))
     End Sub
 
     Public Function WcfHostRegister() As Boolean

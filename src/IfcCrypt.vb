@@ -151,9 +151,10 @@ Partial Class IfcCrypt
         Dim iOidLenOffset As Short = 7 + 4
         Dim iExpOffset As Short = iOidLenOffset + 4
         Dim iModuOffset As Short = iExpOffset + poRsaParam.Exponent.Length
-        Dim iModuDataOffset As Short = iModuOffset + 4
+        Dim iModuZero As Short = If(poRsaParam.Modulus(0) >= &H80, 1, 0) 'mpint: старший бит требует ведущего нуля
+        Dim iModuDataOffset As Short = iModuOffset + 4 + iModuZero
         Dim pyTemp As Byte() = {0, 0, 0, 7, &H73, &H73, &H68, &H2D, &H72, &H73, &H61, 0, 0, 0, 0}
-        Dim yKey(19 + poRsaParam.Modulus.Length + poRsaParam.Exponent.Length - 1) As Byte
+        Dim yKey(19 + iModuZero + poRsaParam.Modulus.Length + poRsaParam.Exponent.Length - 1) As Byte
 
         Array.Copy(pyTemp, yKey, pyTemp.Length)
         pyTemp = BitConverter.GetBytes(poRsaParam.Exponent.Length)
@@ -162,7 +163,7 @@ Partial Class IfcCrypt
         Array.Copy(pyTemp, 0, yKey, iOidLenOffset, pyTemp.Length)
         Array.Copy(poRsaParam.Exponent, 0, yKey, iExpOffset, poRsaParam.Exponent.Length)
 
-        pyTemp = BitConverter.GetBytes(poRsaParam.Modulus.Length) 'UInt32, 32bits
+        pyTemp = BitConverter.GetBytes(poRsaParam.Modulus.Length + iModuZero) 'UInt32, 32bits
         Array.Reverse(pyTemp)
         Array.Copy(pyTemp, 0, yKey, iModuOffset, pyTemp.Length)
         Array.Copy(poRsaParam.Modulus, 0, yKey, iModuDataOffset, poRsaParam.Modulus.Length)

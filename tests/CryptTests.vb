@@ -93,6 +93,13 @@ Public Class CryptTests
         Dim lyPubl As Byte() = moCrypt.B64ToArr(moCrypt.RsaGetKey(1024)(0))
         Dim lsOpenSsl As String = moCrypt.RsaPublKeyCsbBlobToOpenSslKey(lyPubl)
         Assert.StartsWith("AAAAB3NzaC1yc2", lsOpenSsl)
+        ' The third field, the modulus, is an mpint: a leading zero byte keeps it positive.
+        Dim lyKey As Byte() = Convert.FromBase64String(lsOpenSsl)
+        Dim liModuOffset As Integer = 4 + lyKey(3)
+        liModuOffset += 4 + lyKey(liModuOffset + 3)
+        Assert.Equal(129, CInt(lyKey(liModuOffset + 2)) * 256 + lyKey(liModuOffset + 3))
+        Assert.Equal(0, CInt(lyKey(liModuOffset + 4)))
+        Assert.Equal(liModuOffset + 4 + 129, lyKey.Length)
         Assert.Equal(lyPubl, moCrypt.RsaPublKeyOpenSslToCspBlob(lsOpenSsl))
 
         Dim lsArmoured As String = String.Join(Environment.NewLine, "---- BEGIN SSH2 PUBLIC KEY ----", lsOpenSsl.Substring(0, 40), lsOpenSsl.Substring(40), "---- END SSH2 PUBLIC KEY ----")

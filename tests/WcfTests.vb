@@ -92,11 +92,11 @@ Public Class WcfTests
             Assert.True(loClient.SendData("x" & lsFastSend))
             Assert.True(WaitFor(Function() moHostReceived.Contains("x" & lsFastSend)))
             ' Without FastSend the host waits for the client's answer, which Mono's WCF never
-            ' hands back to a host: there SendData fails after a minute, and the text arrives.
+            ' hands back to a host: there SendData fails after a minute, or never returns, and
+            ' the text arrives.
             Dim loSend = Task.Run(Function() moHost.SendData("y" & lsFastSend))
             Assert.True(WaitFor(Function() loReceived.Contains("y" & lsFastSend)))
-            Assert.True(WaitFor(Function() loSend.IsCompleted, 90000))
-            If lsFastSend = "Y" Then Assert.True(loSend.Result)
+            If lsFastSend = "Y" Then Assert.True(WaitFor(Function() loSend.IsCompleted) AndAlso loSend.Result)
             loClient.ClienClose()
             moHost.HostClose()
         Next
