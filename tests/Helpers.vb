@@ -3,8 +3,8 @@ Imports System.Threading
 
 Module Helpers
 
-    Function WaitFor(poCondition As Func(Of Boolean), Optional piMs As Integer = 5000) As Boolean
-        Dim ldEnd As Date = Date.Now.AddMilliseconds(piMs)
+    Function WaitFor(poCondition As Func(Of Boolean)) As Boolean
+        Dim ldEnd As Date = Date.Now.AddMilliseconds(5000)
         While Not poCondition()
             If Date.Now > ldEnd Then Return False
             Thread.Sleep(10)
