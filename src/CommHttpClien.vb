@@ -230,7 +230,7 @@ Friend Class CommHttpClien
 
                     ElseIf loHttpResp.Headers("Action-Type") = "SendDataResponse" Then
                         If loHttpResp.Headers("DestResult").ToUpper = "ERROR" Then
-                            loErr = New COMException("Received Error via Action-Type=""" & loHttpResp.Headers("Action-Type") & """: " & Encoding.Default.GetString(loResponse), -2147221344) With {.Source = Reflection.MethodBase.GetCurrentMethod.Name}
+                            loErr = New COMException("Received Error via Action-Type=""" & loHttpResp.Headers("Action-Type") & """: " & Encoding.UTF8.GetString(loResponse), -2147221344) With {.Source = Reflection.MethodBase.GetCurrentMethod.Name}
                         ElseIf loHttpResp.Headers("DestResult") <> Comm.Sync.ToString Then
                             RaiseEvent ChangeState(Comm.Asyn)
                         End If
