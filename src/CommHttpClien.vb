@@ -161,12 +161,13 @@ Friend Class CommHttpClien
     Friend Function HttpSend(ByVal psBuffer As String) As Boolean
         Dim lbResult As Boolean = False
         Dim loErr As COMException = Nothing
+        Dim lbLockTaken As Boolean = False
         If State = Comm.Off Then
             Try
-                ' mbSendInProgress doubles as the lockTaken flag, so it must be False here or
-                ' Monitor.Enter throws; it stays True only while this call holds webRequestLock,
-                ' which is what the CommAllow setter waits on.
-                Monitor.Enter(webRequestLock, mbSendInProgress)
+                ' mbSendInProgress is True only while a call holds webRequestLock, which is what
+                ' the CommAllow setter waits on.
+                Monitor.Enter(webRequestLock, lbLockTaken)
+                mbSendInProgress = True
                 Dim loHttpReq As HttpWebRequest = WebRequest.Create(HttpUrl)
                 loHttpReq.Timeout = HttpReplyTimeOut
                 loHttpReq.Method = HttpOpenMethode
@@ -193,11 +194,10 @@ Friend Class CommHttpClien
                     End With
                 End If
             Finally
-                ' Releases the lock only if it was taken, and clears the flag so a later
-                ' Monitor.Enter does not throw.
-                If mbSendInProgress Then
-                    Monitor.Exit(webRequestLock)
+                ' Releases the lock only if this call took it, clearing the flag first.
+                If lbLockTaken Then
                     mbSendInProgress = False
+                    Monitor.Exit(webRequestLock)
                 End If
             End Try
         Else
@@ -259,8 +259,8 @@ Friend Class CommHttpClien
 
         Set(ByVal value As Boolean)
             ' The connect timer and polling are exclusive: polling runs only when reconnect is off
-            ' and the allowed state is Sync.
-            ConnectTimer.Enabled = value
+            ' and the allowed state is Sync. After HttpClienClose there is no timer left to set.
+            If Not ConnectTimer Is Nothing Then ConnectTimer.Enabled = value
             If Not value And miStateAllow = Comm.Sync Then
                 PollReceiveData = True
             Else
@@ -370,8 +370,9 @@ Friend Class CommHttpClien
                     WebServState = Comm.Asyn
                 End If
                 Try
-                    Dim loResp As HttpWebResponse = loHttpReq.GetResponse
-                    WebServState = Comm.Sync
+                    Using loResp As HttpWebResponse = loHttpReq.GetResponse
+                        WebServState = Comm.Sync
+                    End Using
                 Catch loEx As Exception
                     If loHttpReq.Connection Is Nothing Then
                         WebServState = Comm.Asyn
@@ -541,6 +542,8 @@ Friend Class CommHttpClien
                         poHttpReq.ContentType = lsRequestVal
                     ElseIf (lsRequestProp.ToLower = "connection" AndAlso lsRequestVal.ToLower = "keep-alive") Then
                         poHttpReq.KeepAlive = True
+                    ElseIf (lsRequestProp.ToLower = "connection" AndAlso lsRequestVal.ToLower = "close") Then
+                        poHttpReq.KeepAlive = False
                     Else
                         poHttpReq.Headers.Add(lsRequestProp, lsRequestVal)
                     End If
@@ -603,6 +606,7 @@ Friend Class CommHttpClien
                 ' FindBySubjectName matches a substring of the subject, and validOnly False
                 ' includes certificates that fail validation.
                 GetClientCerts = .Certificates.Find(X509FindType.FindBySubjectName, lsCertDName, False)
+                .Close()
             End With
             If (GetClientCerts.Count <= 0) Then
                 Throw New COMException("Invalid CertInfo:""" & psCertInfo & """, not found in the system certificate storage", -2147221423) With {.Source = Reflection.MethodBase.GetCurrentMethod.Name}

@@ -55,7 +55,10 @@ Friend Class CommWcfServSingle
 
         Public InstanceIdx As Integer = 0
 
-        Private RecString As String = String.Empty
+        ''' <summary>
+        ''' Texts received and not yet handed on, oldest first.
+        ''' </summary>
+        Private RecStrings As New Collections.Concurrent.ConcurrentQueue(Of String)
         ''' <summary>
         ''' Shared by all sessions. One flag per slot, True while a session owns it.
         ''' </summary>
@@ -71,8 +74,9 @@ Friend Class CommWcfServSingle
             moCallback = OperationContext.Current.GetCallbackChannel(Of IWcfCallback)()
             moHost = OperationContext.Current.Host
 
-            ' Both threads are foreground threads and keep the process alive until the host
-            ' leaves the Opened state. They start before InstanceIdx is assigned.
+            ' Both threads are foreground threads and keep the process alive until the session
+            ' is disposed or the host leaves the Opened state. They start before InstanceIdx is
+            ' assigned.
             ClientChangeStateThread = New Thread(AddressOf ClientChangeState)
             ClientChangeStateThread.Name = "WCF_Serv_ClientChangeState"
             ClientChangeStateThread.IsBackground = False
@@ -144,16 +148,16 @@ Friend Class CommWcfServSingle
 
         Public Function ClientSent(ByVal byteBuffer() As Byte) As Boolean Implements IWcf.ClientSent
             ' Incoming bytes are decoded with the system ANSI code page (Encoding.Default).
-            RecString = Encoding.Default.GetString(byteBuffer)
+            RecStrings.Enqueue(Encoding.Default.GetString(byteBuffer))
             ' ReadDone is auto-reset, so several sets before the receive thread wakes give one
-            ' wake-up, and it reads only the latest RecString.
+            ' wake-up, and it then hands on every queued text.
             ReadDone.Set()
             Return True
         End Function
 
 
         Public Sub ClientSend(ByVal byteBuffer() As Byte) Implements IWcf.ClientSend
-            RecString = Encoding.Default.GetString(byteBuffer)
+            RecStrings.Enqueue(Encoding.Default.GetString(byteBuffer))
             ReadDone.Set()
         End Sub
 
@@ -185,24 +189,28 @@ Friend Class CommWcfServSingle
 
         Private Sub ClientChangeState()
             While moHost.State = CommunicationState.Opened
-                ' The wait has no timeout, so the host state is rechecked only after the next
-                ' connect or disconnect signal.
-                If ClientChangeStateEvt.WaitOne() Then
+                ' The one-second timeout lets the loop notice within about a second that the
+                ' host has left the Opened state. The disconnect is the session's last signal.
+                If ClientChangeStateEvt.WaitOne(1000) Then
                     If ClientConnect Then
                         moHost.Wcf_Connect(Me)
                     Else
                         moHost.Wcf_Close(Me)
+                        Exit While
                     End If
                 End If
             End While
         End Sub
 
         Private Sub HostReceiveData()
-            While moHost.State = CommunicationState.Opened
+            While moHost.State = CommunicationState.Opened AndAlso Not disposedValue
                 ' The one-second timeout lets the loop notice within about a second that the
-                ' host has left the Opened state.
+                ' session has ended or the host has left the Opened state.
                 If ReadDone.WaitOne(1000) AndAlso moHost.State = CommunicationState.Opened Then
-                    moHost.Wcf_ReceivedData(Me, Encoding.UTF8.GetBytes(RecString))
+                    Dim lsRec As String = Nothing
+                    While RecStrings.TryDequeue(lsRec)
+                        moHost.Wcf_ReceivedData(Me, Encoding.UTF8.GetBytes(lsRec))
+                    End While
                 End If
             End While
         End Sub
@@ -477,13 +485,13 @@ Friend Class CommWcfServSingle
             ' A new session at index 1 or higher while slot 0 is still connected counts as a
             ' reconnect of the same client. The host reports a COMException as the state info,
             ' stores the new session, and then closes every other slot.
-            If loWcfService.InstanceIdx >= 1 AndAlso WcfInstances(0).ClientConnect Then
+            If loWcfService.InstanceIdx >= 1 AndAlso Not WcfInstances(0) Is Nothing AndAlso WcfInstances(0).ClientConnect Then
                 Dim loExc As New COMException("Reconnect for already connected client", &H800400A1)
                 loExc.Source = MethodBase.GetCurrentMethod().Name
                 RaiseEvent WcfChangeState(WcfInstances(0), loExc)
                 WcfInstances(loWcfService.InstanceIdx) = loWcfService
                 For Each loConnect As WcfConnection In WcfInstances
-                    If loConnect.InstanceIdx <> loWcfService.InstanceIdx Then WcfCloseConnect(loConnect)
+                    If Not loConnect Is Nothing AndAlso loConnect.InstanceIdx <> loWcfService.InstanceIdx Then WcfCloseConnect(loConnect)
                 Next
             Else
                 WcfInstances(loWcfService.InstanceIdx) = loWcfService

@@ -19,7 +19,7 @@ Public Class Ifc8ComExClass
 
     ''' <summary>
     ''' Holds the last values given to Settings, so the getter can return them in the same
-    ''' comma-separated order.
+    ''' comma-separated order; until then the port's own defaults, 9600,N,8,1.
     ''' </summary>
     Private Structure ComSettings
         Dim Rate As Integer
@@ -31,7 +31,7 @@ Public Class Ifc8ComExClass
 
     Private moCommPort As RS232
     Private StatusChangedDelegate As RS232.StatusChangedCallback
-    Private mtSettings As ComSettings
+    Private mtSettings As ComSettings = New ComSettings With {.Rate = 9600, .Parity = "N", .DataBit = 8, .StopBit = 1}
 
     Public Sub New()
         ' The callback is kept in a field as well as handed to RS232, so it stays reachable for as

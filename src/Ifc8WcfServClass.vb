@@ -53,7 +53,7 @@ Public Class Ifc8WcfServClass
     <ComVisible(True)>
     Public Function Init(psConfXml As Object) As Boolean
         Init = True
-        If psConfXml(ConfXml.Param).ToString() <> Nothing And psConfXml(ConfXml.Param).ToString() <> String.Empty Then
+        If Not String.IsNullOrEmpty(psConfXml(ConfXml.Param)) Then
             moCommPort.HostAddr() = psConfXml(ConfXml.Param).ToString()
             ' "local" in any letter case becomes LocalHost.
             If moCommPort.HostAddr.ToUpper = "LOCAL" Then moCommPort.HostAddr = "LocalHost"

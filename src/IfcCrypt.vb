@@ -132,8 +132,9 @@ Partial Class IfcCrypt
 
 
     Public Shared Function RsaGetKey(ByVal piKeyBitLen As Short) As Byte()()
-        Dim rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider(piKeyBitLen)
-        Return New Byte()() {rsa.ExportCspBlob(False), rsa.ExportCspBlob(True)}
+        Using rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider(piKeyBitLen)
+            Return New Byte()() {rsa.ExportCspBlob(False), rsa.ExportCspBlob(True)}
+        End Using
     End Function
 
     ''' <summary>Получение OpenSSL-ключа из открытого CSPBlob-ключа. См. RsaGetOpenSslKey()</summary>
@@ -268,19 +269,14 @@ Partial Class IfcCrypt
                                         , ByVal piIfcPadding As Short) _
                                             As Byte()
 
-        Dim rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider
-        Dim pbOaepPadding As Boolean
+        Using rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider
+            Dim pbOaepPadding As Boolean
 
-        rsa.ImportCspBlob(pyPubKey)
-        pbOaepPadding = ((piIfcPadding = IfcCrypt.IfcPadding.OAEP) Or (piIfcPadding = IfcCrypt.IfcPadding.DEFAULT))
+            rsa.ImportCspBlob(pyPubKey)
+            pbOaepPadding = ((piIfcPadding = IfcCrypt.IfcPadding.OAEP) Or (piIfcPadding = IfcCrypt.IfcPadding.DEFAULT))
 
-        If (piIfcPadding = IfcCrypt.IfcPadding.PKCS1v15) Then
-            ''с Length < кол-ва ключевых бит не дает работать
-            Dim cbLenMask As Integer = ((rsa.KeySize - 384) / 8) + 37
-            Array.Resize(pyInput, cbLenMask)
-        End If
-
-        Return rsa.Encrypt(pyInput, pbOaepPadding)
+            Return rsa.Encrypt(pyInput, pbOaepPadding)
+        End Using
     End Function
 
     Public Shared Function RsaDeCrypt(ByVal pyInput As Byte() _
@@ -288,13 +284,14 @@ Partial Class IfcCrypt
                                         , ByVal piIfcPadding As Short) _
                                             As Byte()
 
-        Dim rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider
-        Dim pbOaepPadding As Boolean
+        Using rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider
+            Dim pbOaepPadding As Boolean
 
-        rsa.ImportCspBlob(pyPrivKey)
-        pbOaepPadding = ((piIfcPadding = IfcCrypt.IfcPadding.OAEP) Or (piIfcPadding = IfcCrypt.IfcPadding.DEFAULT))
+            rsa.ImportCspBlob(pyPrivKey)
+            pbOaepPadding = ((piIfcPadding = IfcCrypt.IfcPadding.OAEP) Or (piIfcPadding = IfcCrypt.IfcPadding.DEFAULT))
 
-        Return rsa.Decrypt(pyInput, pbOaepPadding)
+            Return rsa.Decrypt(pyInput, pbOaepPadding)
+        End Using
     End Function
 
 
@@ -309,19 +306,23 @@ Partial Class IfcCrypt
     Public Shared Function AesEnCrypt(ByVal pyInput As Byte() _
                                         , ByVal pyKey As Byte() _
                                         , ByVal piIfcPadding As Short _
-                                        , Optional ByVal pbCbcIv As Boolean = True) _
+                                        , Optional ByVal pbCbcIv As Boolean = True _
+                                        , Optional ByVal pyOwnCbcIv As Byte() = Nothing) _
                                         As Byte()()
 
-        AesInitCrypt(AesCrypt, pyKey, piIfcPadding)
+        ' The one shared instance serves a single call at a time.
+        SyncLock AesCrypt
+            AesInitCrypt(AesCrypt, pyKey, piIfcPadding)
 
-        AesCrypt.Mode = CipherMode.ECB
-        If pbCbcIv Then
-            AesCrypt.Mode = CipherMode.CBC
-            AesCrypt.GenerateIV()
-        End If
+            AesCrypt.Mode = CipherMode.ECB
+            If pbCbcIv Then
+                AesCrypt.Mode = CipherMode.CBC
+                If pyOwnCbcIv Is Nothing Then AesCrypt.GenerateIV() Else AesCrypt.IV = pyOwnCbcIv
+            End If
 
-        Dim pyOutput As Object = AesCrypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
-        Return New Byte()() {CType(pyOutput, Byte()), AesCrypt.IV}
+            Dim pyOutput As Object = AesCrypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
+            Return New Byte()() {CType(pyOutput, Byte()), AesCrypt.IV}
+        End SyncLock
     End Function
 
     Public Shared Function AesDeCrypt(ByVal pyInput As Byte() _
@@ -330,31 +331,33 @@ Partial Class IfcCrypt
                                         , ByVal piIfcPadding As Short) _
                                         As Byte()
 
-        AesInitCrypt(AesCrypt, pyKey, piIfcPadding)
+        SyncLock AesCrypt
+            AesInitCrypt(AesCrypt, pyKey, piIfcPadding)
 
-        Dim pbCbcMode As Object = (pyCbcIv.Length > 0)
+            Dim pbCbcMode As Object = (pyCbcIv.Length > 0)
 
-        AesCrypt.Mode = CipherMode.ECB
-        Dim pyInput_ As Byte() = CType(pyInput, Byte())
-        If pbCbcMode Then
-            AesCrypt.IV = pyCbcIv
-            AesCrypt.Mode = CipherMode.CBC
-        End If
+            AesCrypt.Mode = CipherMode.ECB
+            Dim pyInput_ As Byte() = CType(pyInput, Byte())
+            If pbCbcMode Then
+                AesCrypt.IV = pyCbcIv
+                AesCrypt.Mode = CipherMode.CBC
+            End If
 
-        Dim pyOutput As Object = AesCrypt.CreateDecryptor().TransformFinalBlock(pyInput_, 0, pyInput_.Length)
-        
-        If AesCrypt.Padding = PaddingMode.Zeros Then
-            Dim i As Object = pyOutput.Length - 1
-            While (pyOutput(i) = 0)
-                i -= 1
-            End While
+            Dim pyOutput As Object = AesCrypt.CreateDecryptor().TransformFinalBlock(pyInput_, 0, pyInput_.Length)
+            
+            If AesCrypt.Padding = PaddingMode.Zeros Then
+                Dim i As Object = pyOutput.Length - 1
+                While i >= 0 AndAlso pyOutput(i) = 0
+                    i -= 1
+                End While
 
-            Dim temp As Object = New Byte(CType(i, Integer)) {}
-            Array.Copy(pyOutput, temp, (i + 1))
-            pyOutput = temp
-        End If
+                Dim temp As Object = New Byte(CType(i, Integer)) {}
+                Array.Copy(pyOutput, temp, (i + 1))
+                pyOutput = temp
+            End If
 
-        Return CType(pyOutput, Byte())
+            Return CType(pyOutput, Byte())
+        End SyncLock
     End Function
 
     Public Shared Function AesDeCrypt(ByVal psInputB64 As String _
@@ -415,10 +418,12 @@ Partial Class IfcCrypt
                                         , ByVal piIfcPadding As Short) _
                                         As Byte()
 
-        Des3InitCrypt(Des3Crypt, pyKey, piIfcPadding)
+        SyncLock Des3Crypt
+            Des3InitCrypt(Des3Crypt, pyKey, piIfcPadding)
 
-        Dim pyOutput As Object = Des3Crypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
-        Return CType(pyOutput, Byte())
+            Dim pyOutput As Object = Des3Crypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
+            Return CType(pyOutput, Byte())
+        End SyncLock
     End Function
 
 
@@ -427,22 +432,24 @@ Partial Class IfcCrypt
                                         , ByVal piIfcPadding As Short) _
                                         As Byte()
 
-        Des3InitCrypt(Des3Crypt, pyKey, piIfcPadding)
+        SyncLock Des3Crypt
+            Des3InitCrypt(Des3Crypt, pyKey, piIfcPadding)
 
-        Do
-            Dim decryptor As Object = Des3Crypt.CreateDecryptor()
-            Try
-                Dim pyOutput As Object = decryptor.TransformFinalBlock(pyInput, 0, pyInput.Length)
-                Return CType(pyOutput, Byte())
+            Do
+                Dim decryptor As Object = Des3Crypt.CreateDecryptor()
+                Try
+                    Dim pyOutput As Object = decryptor.TransformFinalBlock(pyInput, 0, pyInput.Length)
+                    Return CType(pyOutput, Byte())
 
-            Catch ex As Exception
-                If Des3Crypt.Padding <> PaddingMode.Zeros Then
-                    Des3Crypt.Padding = PaddingMode.Zeros
-                Else
-                    Throw ex
-                End If
-            End Try
-        Loop
+                Catch ex As Exception
+                    If Des3Crypt.Padding <> PaddingMode.Zeros Then
+                        Des3Crypt.Padding = PaddingMode.Zeros
+                    Else
+                        Throw ex
+                    End If
+                End Try
+            Loop
+        End SyncLock
     End Function
 
     Private Shared Sub Des3InitCrypt(ByVal poDes3Crypt As TripleDES _

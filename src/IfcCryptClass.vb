@@ -112,10 +112,11 @@ Public Class IfcCryptClass
         ' Length is read here, so pyCbcIv must not be Nothing. A non-empty array passes True
         ' as the fourth argument of IfcCrypt.AesEnCrypt, and an empty one passes False.
         Dim lbRestoreCbcIv As Object = (pyCbcIv.Length > 0)
-        Dim llRes As Object = IfcCrypt.AesEnCrypt(pyInput, pyKey, piIfcPadding, CBool(lbRestoreCbcIv))
+        Dim llRes As Object = IfcCrypt.AesEnCrypt(pyInput, pyKey, piIfcPadding, CBool(lbRestoreCbcIv), If(pbCbcIv, Nothing, pyCbcIv))
         ' Because pyCbcIv is ByRef, the caller's array is replaced by the second result
-        ' element when pbCbcIv is True. When it is False, the caller keeps the array it passed
-        ' in. No other method in this class assigns to a ByRef parameter.
+        ' element, a fresh IV, when pbCbcIv is True. When it is False, the caller's own IV is
+        ' used and the caller keeps the array it passed in. No other method in this class
+        ' assigns to a ByRef parameter.
         If pbCbcIv Then pyCbcIv = llRes(1)
         ' Only the first result element is returned; the second reaches the caller only
         ' through pyCbcIv.

@@ -9,6 +9,7 @@ Imports System.Security.Authentication
 Module IfcWinAuth
     Private Declare Function LogonUser Lib "advapi32.dll" Alias "LogonUser" _
        (ByVal userName As String, ByVal domainName As String, ByVal password As String, ByVal LogonType As Integer, ByVal LogonProvider As Integer, ByRef phToken As IntPtr) As Boolean
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Boolean
 
     Public Function IsCurUserAdmin(Optional ByVal pbRunAsAdmin As Boolean = False) As Boolean
 
@@ -94,12 +95,12 @@ Module IfcWinAuth
             ' a password are dropped.
             lbAuth = WinUserAuth(lsUser, psPwd.Trim, psDomain.Trim)
         Else
-            If lsUser.ToLowerInvariant.Contains(psUser.Trim.ToLowerInvariant) _
-                AndAlso lsUser.ToLowerInvariant.Contains(psDomain.Trim.ToLowerInvariant) Then
+            If lsUser.Substring(lsUser.LastIndexOf("\") + 1).ToLowerInvariant = psUser.Trim.ToLowerInvariant _
+                AndAlso (psDomain.Trim = "" OrElse lsUser.ToLowerInvariant.StartsWith(psDomain.Trim.ToLowerInvariant & "\")) Then
                 'seelct just the current user and provided domain to prevent any bridging
                 lsUser = WindowsIdentity.GetCurrent().Name
                 ' The logon uses the supplied user, not the current identity name; the match above
-                ' only limits which names are accepted.
+                ' accepts only the current account's own name and, if given, its domain.
                 lbAuth = WinUserAuth(psUser.Trim, psPwd.Trim, psDomain.Trim)
             End If
         End If
@@ -116,8 +117,9 @@ Module IfcWinAuth
         If IsNothing(psDomain) Then psDomain = ""
         If IsNothing(psPwd) Then psPwd = ""
 
-        ' The result is only LogonUser's success flag.
+        ' The result is only LogonUser's success flag; the token it hands back is closed at once.
         lbAUth = LogonUser(psUserName, psDomain, psPwd, 2, 0, lPtr)
+        If lbAUth Then CloseHandle(lPtr)
 
         Return lbAUth
     End Function

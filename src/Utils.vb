@@ -81,14 +81,14 @@ Module Utils
             If pbWaitForClose Then
                 If pbKillOnTimeOut AndAlso Not loProcBase Is Nothing Then
                     If lbBlnOK AndAlso Not loProcBase.HasExited Then
-                        ' CloseMainWindow only asks the main window to close; Close then releases
-                        ' the handle without waiting for the process to end.
-                        loProcBase.CloseMainWindow()
+                        ' A process still running at the timeout is ended.
+                        loProcBase.Kill()
                     End If
-                    loProcBase.Close()
                 End If
 
             End If
+            ' Close releases the handle; a process left running goes on.
+            loProcBase.Close()
         End Try
 
         Return lbBlnOK

@@ -81,11 +81,10 @@ Public Class CryptTests
         Dim lyInput As Byte() = Encoding.UTF8.GetBytes("hello")
 
         Assert.Equal(lyInput, moCrypt.RsaDeCrypt(moCrypt.RsaEnCrypt(lyInput, lyPubl), lyPriv))
-        ' PKCS1v15 pads the input with zeros to the block length (117 bytes for 1024 bits).
-        Dim lyPlain As Byte() = moCrypt.RsaDeCrypt(moCrypt.RsaEnCrypt(lyInput, lyPubl, 4), lyPriv, 4)
-        Assert.Equal(117, lyPlain.Length)
-        Assert.Equal(lyInput, lyPlain.Take(5))
-        Assert.All(lyPlain.Skip(5), Sub(b) Assert.Equal(0, b))
+        Assert.Equal(lyInput, moCrypt.RsaDeCrypt(moCrypt.RsaEnCrypt(lyInput, lyPubl, 4), lyPriv, 4))
+        ' PKCS1v15 takes up to 117 bytes with 1024 bits; a longer text is refused, not cut.
+        Dim lyLong As Byte() = New Byte(117) {}
+        Assert.ThrowsAny(Of CryptographicException)(Function() moCrypt.RsaEnCrypt(lyLong, lyPubl, 4))
     End Sub
 
     <Fact>
@@ -133,6 +132,20 @@ Public Class CryptTests
             Assert.Equal(lyInput, moCrypt.AesDeCrypt(lyCipher, lyKey, lyNoIv, liPadding))
             Assert.Equal(lyInput, moCrypt.AesDeCryptB64(Convert.ToBase64String(lyCipher), lyKey, liPadding, False))
         Next
+        ' With pbCbcIv False the caller's own IV is used, and the caller keeps it.
+        Dim lyOwnIv As Byte() = moCrypt.AesGetKey(128)
+        Dim lyOwnCipher As Byte() = moCrypt.AesEnCrypt(lyInput, lyKey, lyOwnIv, 1, False)
+        Assert.Equal(lyInput, moCrypt.AesDeCrypt(lyOwnCipher, lyKey, lyOwnIv, 1))
+
+        ' Callers on several threads each get their own key and IV.
+        Assert.True(Enumerable.Range(0, 8).AsParallel().WithDegreeOfParallelism(4).All(
+            Function(t) Enumerable.Range(0, 200).All(
+                Function(i)
+                    Dim lyOwnKey As Byte() = moCrypt.AesGetKey(128)
+                    Dim lyIv As Byte() = New Byte(15) {}
+                    Dim lyCipher As Byte() = moCrypt.AesEnCrypt(lyInput, lyOwnKey, lyIv)
+                    Return moCrypt.AesDeCrypt(lyCipher, lyOwnKey, lyIv).SequenceEqual(lyInput)
+                End Function)))
         ' PKCS7 pads a full block, zero padding none.
         Assert.Equal(32, moCrypt.AesEnCrypt(Encoding.UTF8.GetBytes("sixteen  bytes!!"), lyKey, New Byte() {}, 1, False).Length)
         Assert.Equal(16, moCrypt.AesEnCrypt(Encoding.UTF8.GetBytes("sixteen  bytes!!"), lyKey, New Byte() {}, 2, False).Length)

@@ -71,9 +71,14 @@ Public Class HttpTests
         Assert.True(WaitFor(Function() moReceived.Count = 1))
         Assert.Equal({"hello", Nothing}, moReceived.First())
 
+        ' Two threads may send at the same time.
+        Dim laSends = {1, 2}.Select(Function(t) Task.Run(Function() Enumerable.Range(1, 20).All(Function(i) moHttp.SendData(t & "-" & i)))).ToArray()
+        Assert.True(laSends.All(Function(t) t.Result))
+        Assert.True(WaitFor(Function() moReceived.Count = 41))
+
         moHttp.IfcAuthKey = "other"
         Assert.True(moHttp.SendData("hello"))
-        Assert.True(WaitFor(Function() moReceived.Count = 2))
+        Assert.True(WaitFor(Function() moReceived.Count = 42))
         Dim laErr As String() = moReceived.Last()(1)
         Assert.Equal("", moReceived.Last()(0))
         Assert.Equal(CStr(-2147221343), laErr(0))
@@ -112,6 +117,15 @@ Public Class HttpTests
         Assert.StartsWith("Insufficient CommState", loErr.Message)
         moHttp.CommAllow = -3
         Assert.Equal({0, -3}, moStates.ToArray())
+
+        ' Without a connection header the request is a GET, which may be repeated.
+        moHttp.RequestHeaderConn = ""
+        moHttp.HttpReplyTimeOut = 3000
+        For liTry As Integer = 1 To 3
+            moHttp.CommAllow = 0
+            Assert.Equal(0, moHttp.CommState)
+            moHttp.CommAllow = -3
+        Next
     End Sub
 
     <Fact>

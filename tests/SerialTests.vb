@@ -36,6 +36,7 @@ Public Class SerialTests
 
     <Fact>
     Public Sub SettingsApplyAndThePortOpensAndCloses()
+        Assert.Equal("9600,N,8,1,False", moCom.Settings)
         moCom.Settings = "9600,E,8,1"
         Assert.Equal("9600,E,8,1,False", moCom.Settings)
         Assert.Equal(msPort, moCom.CommPort)

@@ -24,11 +24,11 @@ Public Class WcfTests
         moHost.HostClose()
     End Sub
 
-    Private Function NewClient(poStates As Concurrent.ConcurrentQueue(Of Object), poReceived As Concurrent.ConcurrentQueue(Of String)) As Ifc8WcfClienClass
+    Private Function NewClient(poStates As Concurrent.ConcurrentQueue(Of Object), poReceived As Concurrent.ConcurrentQueue(Of String), Optional psPort As String = Nothing) As Ifc8WcfClienClass
         Dim loClient As New Ifc8WcfClienClass
         AddHandler loClient.OnChangeState, Sub(s) poStates.Enqueue(s)
         AddHandler loClient.OnReceived, Sub(ByRef b) poReceived.Enqueue(b)
-        Assert.True(loClient.Init(New Object() {"127.0.0.1", msPort, "5000", "3000", "1000", "", "", "", ""}))
+        Assert.True(loClient.Init(New Object() {"127.0.0.1", If(psPort, msPort), "5000", "3000", "1000", "", "", "", ""}))
         Assert.True(loClient.ClienInit())
         Return loClient
     End Function
@@ -103,6 +103,19 @@ Public Class WcfTests
     End Sub
 
     <Fact>
+    Public Sub TextsSentOneAfterTheOtherAllArriveInOrder()
+        ' The host's handler takes its time, as a COM client's may.
+        AddHandler moHost.OnReceived, Sub(ByRef b) Threading.Thread.Sleep(100)
+        Dim loClient = OpenHostAndConnect("N", New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String))
+        Dim laSent As String() = {"a", "b", "c", "d", "e"}
+        For Each lsSent As String In laSent
+            Assert.True(loClient.SendData(lsSent))
+        Next
+        Assert.True(WaitFor(Function() moHostReceived.SequenceEqual(laSent)))
+        loClient.ClienClose()
+    End Sub
+
+    <Fact>
     Public Sub SecondClientClosesTheFirst()
         Dim loFirstStates As New Concurrent.ConcurrentQueue(Of Object)
         Dim loFirst = OpenHostAndConnect("N", loFirstStates, New Concurrent.ConcurrentQueue(Of String))
@@ -121,6 +134,53 @@ Public Class WcfTests
     End Sub
 
     <Fact>
+    Public Sub TwoHostsServeTheirOwnClients()
+        Dim loFirst = OpenHostAndConnect("N", New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String))
+        Dim lsOtherPort As String = FreePort().ToString()
+        Dim loOther As New Ifc8WcfServClass
+        Assert.True(loOther.Init(New Object() {"127.0.0.1", lsOtherPort, "5000", "3000", "1000", "N"}))
+        Assert.True(loOther.HostOpen(False))
+        Try
+            Dim loSecond = NewClient(New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String), lsOtherPort)
+            Assert.True(loSecond.ClienConnect(0))
+            Assert.True(WaitFor(Function() loOther.HostState() = 0))
+            Assert.Equal(0, moHost.HostState())
+            loSecond.ClienClose()
+        Finally
+            loOther.HostClose()
+        End Try
+        loFirst.ClienClose()
+    End Sub
+
+    ''' <summary>
+    ''' The host's threads of a session, named WCF_Serv_..., end with the session or the host.
+    ''' </summary>
+    <Fact>
+    Public Sub SessionThreadsEndWithTheSessionOrTheHost()
+        OpenHostAndConnect("N", New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String)).ClienClose()
+        Assert.True(WaitFor(Function() moHost.HostState() = -1))
+        Assert.True(WaitFor(Function() SessionThreads() = 0))
+
+        Dim loClient = NewClient(New Concurrent.ConcurrentQueue(Of Object), New Concurrent.ConcurrentQueue(Of String))
+        Assert.True(loClient.ClienConnect(0))
+        Assert.True(WaitFor(Function() SessionThreads() = 2))
+        moHost.HostClose()
+        Assert.True(WaitFor(Function() SessionThreads() = 0))
+        loClient.ClienClose()
+    End Sub
+
+    Private Shared Function SessionThreads() As Integer
+        Dim liThreads As Integer = 0
+        For Each lsTask As String In Directory.GetDirectories("/proc/self/task")
+            Try
+                If File.ReadAllText(Path.Combine(lsTask, "comm")).StartsWith("WCF_Serv_") Then liThreads += 1
+            Catch ex As IOException
+            End Try
+        Next
+        Return liThreads
+    End Function
+
+    <Fact>
     Public Sub HostCloseClosesTheClient()
         Dim loStates As New Concurrent.ConcurrentQueue(Of Object)
         Dim loClient = OpenHostAndConnect("N", loStates, New Concurrent.ConcurrentQueue(Of String))
@@ -136,6 +196,7 @@ Public Class WcfTests
     <Fact>
     Public Sub RegisterReservesTheAddresses()
         Dim lsAcl As String = Path.GetTempFileName()
+        Dim lsPath As String = Environment.GetEnvironmentVariable("PATH")
         Environment.SetEnvironmentVariable("NETSH_URLACL", lsAcl)
         Try
             Assert.True(moHost.Init(New Object() {"local", msPort, "", "", "", ""}))
@@ -152,9 +213,20 @@ Public Class WcfTests
             loClient.Init(New Object() {"local", msPort, "", "", "", "", "", "", "http://bad host/"})
             Assert.False(loClient.ClienRegister())
             Assert.Equal(2, File.ReadAllLines(lsAcl).Length)
+
+            ' A netsh that hangs and ignores a request to end is killed when the 20 s wait runs out.
+            Dim lsBin As String = Directory.CreateDirectory(lsAcl & ".bin").FullName
+            File.WriteAllText(lsBin & "/netsh", "#!/bin/sh" & vbLf & "echo $$ > " & lsBin & "/pid" & vbLf & "trap '' TERM" & vbLf & "exec sleep 60" & vbLf)
+            Process.Start("chmod", "+x " & lsBin & "/netsh").WaitForExit()
+            Environment.SetEnvironmentVariable("PATH", lsBin & ":" & lsPath)
+            moHost.HostAddr = "127.0.0.1"
+            Assert.True(moHost.HostRegister())
+            Assert.True(WaitFor(Function() Not Directory.Exists("/proc/" & File.ReadAllText(lsBin & "/pid").Trim())))
         Finally
+            Environment.SetEnvironmentVariable("PATH", lsPath)
             Environment.SetEnvironmentVariable("NETSH_URLACL", Nothing)
             File.Delete(lsAcl)
+            If Directory.Exists(lsAcl & ".bin") Then Directory.Delete(lsAcl & ".bin", True)
         End Try
     End Sub
 End Class

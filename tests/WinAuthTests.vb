@@ -23,7 +23,7 @@ Public Class WinAuthTests
     <Fact>
     Public Sub LogonChecksTheAccountsPassword()
         Dim lsAccounts As String = Path.GetTempFileName()
-        File.WriteAllLines(lsAccounts, {".\root:rootpw", "Office\Alice:secret"})
+        File.WriteAllLines(lsAccounts, {".\root:rootpw", "Office\Alice:secret", ".\roo:roopw"})
         Environment.SetEnvironmentVariable("ADVAPI32_ACCOUNTS", lsAccounts)
         Try
             Assert.True(moAuth.WinUserAuth("alice", "secret", "OFFICE"))
@@ -38,6 +38,15 @@ Public Class WinAuthTests
             Assert.True(moAuth.WinAuth("root", "", "rootpw", True))
             Assert.False(moAuth.WinAuth("root", "", "wrong", True))
             Assert.False(moAuth.WinAuth("alice", "office", "secret", True))
+            ' A name that is only part of the current account's name is another account.
+            Assert.False(moAuth.WinAuth("roo", "", "roopw", True))
+
+            ' The token of each logon is closed again.
+            Dim liHandles As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
+            For liLogon As Integer = 1 To 50
+                Assert.True(moAuth.WinUserAuth("root", "rootpw", ""))
+            Next
+            Assert.InRange(Directory.GetFileSystemEntries("/proc/self/fd").Length, 0, liHandles + 10)
         Finally
             Environment.SetEnvironmentVariable("ADVAPI32_ACCOUNTS", Nothing)
             File.Delete(lsAccounts)

@@ -1,12 +1,14 @@
 /* Stand-in for advapi32.dll's LogonUser, which is not on this machine. Built as libadvapi32.so,
  * it accepts a logon when the file named by the environment variable ADVAPI32_ACCOUNTS has the
  * line "domain\user:password"; domain and user are compared without regard to case, and an
- * empty domain and "." both mean this machine. */
+ * empty domain and "." both mean this machine. The token it hands back is an open descriptor,
+ * which CloseHandle (stubs/kernel32) closes. */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
 #include <stdint.h>
+#include <fcntl.h>
 
 static const char *machine(const char *domain)
 {
@@ -39,6 +41,6 @@ int LogonUser(const char *user, const char *domain, const char *password,
     if (file)
         fclose(file);
     if (ok)
-        *token = 1;
+        *token = open("/dev/null", O_RDONLY);
     return ok;
 }
