@@ -21,7 +21,7 @@ Partial Class IfcCrypt
                                                     , .Padding = PaddingMode.PKCS7 _
                                                     , .KeySize = 192}
 
-    Private Shared ReadOnly EncDefault As Object = CType(Text.Encoding.Default, Object)
+    Private Shared ReadOnly EncDefault As Text.Encoding = Text.Encoding.Default
 
 
     Public Shared Function Md5GetHash(ByVal psInput As String) As String
@@ -46,8 +46,8 @@ Partial Class IfcCrypt
 
     Private Shared Function GetHash(ByVal psInput As String _
                     , ByVal poHashProvider As HashAlgorithm) As String
-        Dim pyInput As Object
-        Dim pyOutput As Object
+        Dim pyInput As Byte()
+        Dim pyOutput As Byte()
 
         pyInput = Text.Encoding.Default.GetBytes(psInput)
         pyOutput = poHashProvider.ComputeHash(pyInput)
@@ -77,27 +77,23 @@ Partial Class IfcCrypt
 
     Public Shared Function GetEncoding(ByVal psCodePage As String) As Text.Encoding
         Try
-            Dim ok As Object = True
-            Dim v As Object = -1
-            Dim encIfc As Object = CType(psCodePage, Object)
+            Dim liCodePage As Integer
 
-            If encIfc = "-1" Then
-                encIfc = Text.Encoding.UTF8.CodePage.ToString()
+            If psCodePage = "-1" Then
+                psCodePage = Text.Encoding.UTF8.CodePage.ToString()
             End If
 
             ''конвертим собственно номер
-            ok = Int32.TryParse(encIfc, v)
-
-            If ok Then
+            If Int32.TryParse(psCodePage, liCodePage) Then
                 ''задан номер кодовой страницы
-                GetEncoding = Text.Encoding.GetEncoding(v)
+                GetEncoding = Text.Encoding.GetEncoding(liCodePage)
             Else
                 ''задано наименование
-                GetEncoding = Text.Encoding.GetEncoding(encIfc)
+                GetEncoding = Text.Encoding.GetEncoding(psCodePage)
             End If
 
         Catch
-            Return CType(EncDefault, Text.Encoding)
+            Return EncDefault
         End Try
     End Function
 
@@ -190,7 +186,7 @@ Partial Class IfcCrypt
 
         If arr.Length > 1 Then
             Dim init As String = arr(0)
-            Dim final As Object = arr(arr.Length - 1)
+            Dim final As String = arr(arr.Length - 1)
 
             If init.StartsWith("----") And final.StartsWith("----") Then
                 ssRsaKeyB64 = String.Join(String.Empty, arr, 1, arr.Length - 2)
@@ -320,8 +316,8 @@ Partial Class IfcCrypt
                 If pyOwnCbcIv Is Nothing Then AesCrypt.GenerateIV() Else AesCrypt.IV = pyOwnCbcIv
             End If
 
-            Dim pyOutput As Object = AesCrypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
-            Return New Byte()() {CType(pyOutput, Byte()), AesCrypt.IV}
+            Dim pyOutput As Byte() = AesCrypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
+            Return New Byte()() {pyOutput, AesCrypt.IV}
         End SyncLock
     End Function
 
@@ -334,29 +330,28 @@ Partial Class IfcCrypt
         SyncLock AesCrypt
             AesInitCrypt(AesCrypt, pyKey, piIfcPadding)
 
-            Dim pbCbcMode As Object = (pyCbcIv.Length > 0)
+            Dim pbCbcMode As Boolean = (pyCbcIv.Length > 0)
 
             AesCrypt.Mode = CipherMode.ECB
-            Dim pyInput_ As Byte() = CType(pyInput, Byte())
             If pbCbcMode Then
                 AesCrypt.IV = pyCbcIv
                 AesCrypt.Mode = CipherMode.CBC
             End If
 
-            Dim pyOutput As Object = AesCrypt.CreateDecryptor().TransformFinalBlock(pyInput_, 0, pyInput_.Length)
+            Dim pyOutput As Byte() = AesCrypt.CreateDecryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
             
             If AesCrypt.Padding = PaddingMode.Zeros Then
-                Dim i As Object = pyOutput.Length - 1
+                Dim i As Integer = pyOutput.Length - 1
                 While i >= 0 AndAlso pyOutput(i) = 0
                     i -= 1
                 End While
 
-                Dim temp As Object = New Byte(CType(i, Integer)) {}
+                Dim temp As Byte() = New Byte(i) {}
                 Array.Copy(pyOutput, temp, (i + 1))
                 pyOutput = temp
             End If
 
-            Return CType(pyOutput, Byte())
+            Return pyOutput
         End SyncLock
     End Function
 
@@ -421,8 +416,7 @@ Partial Class IfcCrypt
         SyncLock Des3Crypt
             Des3InitCrypt(Des3Crypt, pyKey, piIfcPadding)
 
-            Dim pyOutput As Object = Des3Crypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
-            Return CType(pyOutput, Byte())
+            Return Des3Crypt.CreateEncryptor().TransformFinalBlock(pyInput, 0, pyInput.Length)
         End SyncLock
     End Function
 
@@ -436,10 +430,9 @@ Partial Class IfcCrypt
             Des3InitCrypt(Des3Crypt, pyKey, piIfcPadding)
 
             Do
-                Dim decryptor As Object = Des3Crypt.CreateDecryptor()
+                Dim decryptor As ICryptoTransform = Des3Crypt.CreateDecryptor()
                 Try
-                    Dim pyOutput As Object = decryptor.TransformFinalBlock(pyInput, 0, pyInput.Length)
-                    Return CType(pyOutput, Byte())
+                    Return decryptor.TransformFinalBlock(pyInput, 0, pyInput.Length)
 
                 Catch ex As Exception
                     If Des3Crypt.Padding <> PaddingMode.Zeros Then

@@ -74,10 +74,8 @@ Public Class IfcCryptClass
     '===================================================================================================
     <ComVisible(True)> _
     Public Function RsaGetKey(ByVal piKeyBitLen As Short) As String()
-        ' lCspBlob is typed Object, so the indexing below is late-bound. Both elements must be
-        ' byte arrays for ArrToB64, and their order in the returned pair follows
-        ' IfcCrypt.RsaGetKey.
-        Dim lCspBlob As Object = IfcCrypt.RsaGetKey(piKeyBitLen)
+        ' The public key comes first and the private key second, as IfcCrypt.RsaGetKey returns them.
+        Dim lCspBlob As Byte()() = IfcCrypt.RsaGetKey(piKeyBitLen)
         Return New String() {IfcCrypt.ArrToB64(lCspBlob(0)), IfcCrypt.ArrToB64(lCspBlob(1))}
     End Function
     <ComVisible(True)> _
@@ -111,16 +109,15 @@ Public Class IfcCryptClass
     Public Function AesEnCrypt(ByRef pyInput() As Byte, ByRef pyKey() As Byte, ByRef pyCbcIv() As Byte, Optional ByVal piIfcPadding As Short = 0, Optional ByVal pbCbcIv As Boolean = True) As Byte()
         ' Length is read here, so pyCbcIv must not be Nothing. A non-empty array passes True
         ' as the fourth argument of IfcCrypt.AesEnCrypt, and an empty one passes False.
-        Dim lbRestoreCbcIv As Object = (pyCbcIv.Length > 0)
-        Dim llRes As Object = IfcCrypt.AesEnCrypt(pyInput, pyKey, piIfcPadding, CBool(lbRestoreCbcIv), If(pbCbcIv, Nothing, pyCbcIv))
+        Dim lyRes As Byte()() = IfcCrypt.AesEnCrypt(pyInput, pyKey, piIfcPadding, pyCbcIv.Length > 0, If(pbCbcIv, Nothing, pyCbcIv))
         ' Because pyCbcIv is ByRef, the caller's array is replaced by the second result
         ' element, a fresh IV, when pbCbcIv is True. When it is False, the caller's own IV is
         ' used and the caller keeps the array it passed in. No other method in this class
         ' assigns to a ByRef parameter.
-        If pbCbcIv Then pyCbcIv = llRes(1)
+        If pbCbcIv Then pyCbcIv = lyRes(1)
         ' Only the first result element is returned; the second reaches the caller only
         ' through pyCbcIv.
-        Return llRes(0)
+        Return lyRes(0)
     End Function
     <ComVisible(True)> _
     Public Function AesDeCrypt(ByRef pyInput() As Byte, ByRef pyKey() As Byte, ByRef pyCbcIv() As Byte, Optional ByVal piIfcPadding As Short = 0) As Byte()
