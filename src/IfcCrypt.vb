@@ -135,9 +135,9 @@ Partial Class IfcCrypt
 
     ''' <summary>Получение OpenSSL-ключа из открытого CSPBlob-ключа. См. RsaGetOpenSslKey()</summary>
     ''' 
-    Public Shared Function RsaPublKeyCsbBlobToOpenSslKey(ByVal pyPublCsbBlobKey As Byte()) As String
+    Public Shared Function RsaPublKeyCspBlobToOpenSslKey(ByVal pyPublCspBlobKey As Byte()) As String
         Dim rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider
-        rsa.ImportCspBlob(pyPublCsbBlobKey)
+        rsa.ImportCspBlob(pyPublCspBlobKey)
         Return RsaGetOpenSslKey(rsa.ExportParameters(False))
     End Function
 

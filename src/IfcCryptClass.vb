@@ -80,7 +80,7 @@ Public Class IfcCryptClass
     End Function
     <ComVisible(True)> _
     Public Function RsaPublKeyCsbBlobToOpenSslKey(ByRef pyPublCsbBlobKey() As Byte) As String
-        Return IfcCrypt.RsaPublKeyCsbBlobToOpenSslKey(pyPublCsbBlobKey)
+        Return IfcCrypt.RsaPublKeyCspBlobToOpenSslKey(pyPublCsbBlobKey)
     End Function
     <ComVisible(True)> _
     Public Function RsaPublKeyOpenSslToCspBlob(ByVal psPublKeyKeyStr As String) As Byte()
