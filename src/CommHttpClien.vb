@@ -172,7 +172,7 @@ Friend Class CommHttpClien
                 loHttpReq.Timeout = HttpReplyTimeOut
                 loHttpReq.Method = HttpOpenMethode
                 Try
-                    Dim lyRequestBody As Object = Encoding.UTF8.GetBytes(psBuffer)
+                    Dim lyRequestBody As Byte() = Encoding.UTF8.GetBytes(psBuffer)
                     If WebRequestSend(RequestHeader, loHttpReq, lyRequestBody) Then
                         lbResult = True
                     End If
@@ -220,17 +220,17 @@ Friend Class CommHttpClien
             HttpReq.CachePolicy = New RequestCachePolicy(RequestCacheLevel.BypassCache)
             Using loHttpResp As WebResponse = HttpReq.GetResponse
                 Using objStrmReader As New StreamReader(loHttpResp.GetResponseStream, Encoding.UTF8, True)
-                    Dim loResponse As Object = Encoding.UTF8.GetBytes(objStrmReader.ReadToEnd)
+                    Dim lyResponse As Byte() = Encoding.UTF8.GetBytes(objStrmReader.ReadToEnd)
                     objStrmReader.Close()
                     ' A missing DestResult header on a SendDataResponse throws on ToUpper and is
                     ' reported through the outer catch.
                     If (loHttpResp.Headers("Action-Type") Is Nothing) Then
                         '*** raising event via call back function of received data ***
-                        OnReceivedData(loResponse, loErr)
+                        OnReceivedData(lyResponse, loErr)
 
                     ElseIf loHttpResp.Headers("Action-Type") = "SendDataResponse" Then
                         If loHttpResp.Headers("DestResult").ToUpper = "ERROR" Then
-                            loErr = New COMException("Received Error via Action-Type=""" & loHttpResp.Headers("Action-Type") & """: " & Encoding.UTF8.GetString(loResponse), -2147221344) With {.Source = Reflection.MethodBase.GetCurrentMethod.Name}
+                            loErr = New COMException("Received Error via Action-Type=""" & loHttpResp.Headers("Action-Type") & """: " & Encoding.UTF8.GetString(lyResponse), -2147221344) With {.Source = Reflection.MethodBase.GetCurrentMethod.Name}
                         ElseIf loHttpResp.Headers("DestResult") <> Comm.Sync.ToString Then
                             RaiseEvent ChangeState(Comm.Asyn)
                         End If
@@ -269,7 +269,7 @@ Friend Class CommHttpClien
         End Set
     End Property
 
-    Private ReadOnly Property ConnReqMode
+    Private ReadOnly Property ConnReqMode As Boolean
         Get
             Return Not (String.IsNullOrEmpty(RequestHeaderConn))
         End Get
@@ -305,13 +305,13 @@ Friend Class CommHttpClien
                     Dim loHttpReq As HttpWebRequest = WebRequest.Create(HttpLogin)
                     loHttpReq.Method = "POST"
                     loHttpReq.Timeout = HttpReplyTimeOut
-                    Dim lsRequestBody As Object = If(pbOpen, Encoding.UTF8.GetBytes(CONNECT_REQ_OPEN), Encoding.UTF8.GetBytes(CONNECT_REQ_CLOSE))
+                    Dim lyRequestBody As Byte() = If(pbOpen, Encoding.UTF8.GetBytes(CONNECT_REQ_OPEN), Encoding.UTF8.GetBytes(CONNECT_REQ_CLOSE))
                     ' Marks the web service as at least Asyn while the attempt runs; only a
                     ' response without error raises it to Sync.
                     If WebServState < Comm.Asyn Then
                         WebServState = Comm.Asyn
                     End If
-                    If WebRequestSend(RequestHeaderConn, loHttpReq, lsRequestBody) Then
+                    If WebRequestSend(RequestHeaderConn, loHttpReq, lyRequestBody) Then
                         loHttpReq.CachePolicy = New RequestCachePolicy(RequestCacheLevel.BypassCache)
                         Dim loResponse = String.Empty
                         Try
@@ -402,12 +402,12 @@ Friend Class CommHttpClien
 
     Private WithEvents moPollTimer As Timers.Timer = New System.Timers.Timer With {.Enabled = False}
     Private ReadOnly moPollTimerLock As New Object
-    Friend ReadOnly Property PollTimer
+    Friend ReadOnly Property PollTimer As Timers.Timer
         Get
             Return moPollTimer
         End Get
     End Property
-    Private ReadOnly Property PollDataEnabled
+    Private ReadOnly Property PollDataEnabled As Boolean
         Get
             Return Not (String.IsNullOrEmpty(RequestHeaderPoll))
         End Get
@@ -450,7 +450,7 @@ Friend Class CommHttpClien
                 ' The poll body is the literal text ReceiveDataRequest, posted with
                 ' RequestHeaderPoll.
                 Try ' as soon as possible send ReceiveDataRequest to get before SendRequest into the mail-box
-                    Dim lyRequestBody As Object = Encoding.UTF8.GetBytes("ReceiveDataRequest")
+                    Dim lyRequestBody As Byte() = Encoding.UTF8.GetBytes("ReceiveDataRequest")
                     ReceiveDataRequest = WebRequestSend(RequestHeaderPoll, loHttpReq, lyRequestBody)
                 Catch loWebEx As WebException
                     RaiseEvent OnMonDisplayMess(MessType.LineMessLvl1_Err, "HttpWebRequest --> failed: " & loWebEx.Message)
@@ -460,7 +460,7 @@ Friend Class CommHttpClien
                         loHttpReq.CachePolicy = New RequestCachePolicy(RequestCacheLevel.BypassCache)
                         Using loHttpResp As WebResponse = loHttpReq.GetResponse
                             Using objStrmReader As New StreamReader(loHttpResp.GetResponseStream, Encoding.UTF8, True)
-                                Dim loResponse As Object = Encoding.UTF8.GetBytes(objStrmReader.ReadToEnd)
+                                Dim lyResponse As Byte() = Encoding.UTF8.GetBytes(objStrmReader.ReadToEnd)
                                 objStrmReader.Close()
                                 If loHttpResp.Headers("Action-Type") = "ReceiveDataResponse" Then
                                     ' DestResult DATA delivers the body, Sync keeps polling
@@ -468,12 +468,12 @@ Friend Class CommHttpClien
                                     ' value stops polling.
                                     If loHttpResp.Headers("DestResult").ToUpper = "DATA" Then
                                         '*** raising event via call back function of received data ***
-                                        OnReceivedData(loResponse, Nothing)
+                                        OnReceivedData(lyResponse, Nothing)
                                     ElseIf loHttpResp.Headers("DestResult") <> Comm.Sync.ToString Then
                                         If loHttpResp.Headers("DestResult").ToUpper = "ERROR" Then
                                             RaiseEvent OnMonDisplayMess(MessType.LineMessLvl1_Err,
                                                                         "Received Error via Action-Type=""" & loHttpResp.Headers("Action-Type") & """" & _
-                                                                        ": " & Encoding.UTF8.GetString(loResponse))
+                                                                        ": " & Encoding.UTF8.GetString(lyResponse))
                                         Else
                                             ReceiveDataRequest = False
                                         End If
@@ -662,7 +662,7 @@ Friend Class CommHttpClien
 
     Public Event OnMonDisplayMess(ByVal piLineMessLvl As MessType, ByVal psBuffer As String)
 
-    Private Sub StopAndKillTimer(ByRef poTimer As Object)
+    Private Sub StopAndKillTimer(ByRef poTimer As Timers.Timer)
         If (Not poTimer Is Nothing) Then
             poTimer.Stop()
             poTimer = Nothing
