@@ -26,17 +26,15 @@ Module Utils
 
         If Not psCmdLine.ToUpper.StartsWith("/K") And Not psCmdLine.ToUpper.StartsWith("/C") Then lsCmdLine = "/C " + lsCmdLine
 
-        Dim lo As New ProcessStartInfo
-        lo.WindowStyle = piWinStyle
-        lo.FileName = lsCmd
-        lo.Arguments = lsCmdLine
+        Dim loProcInfo As New ProcessStartInfo
+        loProcInfo.WindowStyle = piWinStyle
+        loProcInfo.FileName = lsCmd
+        loProcInfo.Arguments = lsCmdLine
         If pbRunAsAdmin Then
             ' The runas verb asks Windows to start the process elevated.
-            lo.Verb = "runas"
+            loProcInfo.Verb = "runas"
         End If
-        ' StartProcess declares no return type, so its result comes back as Object and is
-        ' converted here.
-        Return CBool(StartProcess(lo, pbWaitForClose, piTimeOut, pbKillOnTimeOut))
+        Return StartProcess(loProcInfo, pbWaitForClose, piTimeOut, pbKillOnTimeOut)
 
     End Function
 
@@ -49,7 +47,7 @@ Module Utils
   Optional ByVal pbWaitForClose As Boolean = True, _
   Optional ByVal piTimeOut As Double = -1, _
   Optional ByVal pbKillOnTimeOut As Boolean = True _
-)
+) As Boolean
 
         Dim lbBlnOK As Boolean = False
         Dim loProcBase As New Process
