@@ -284,8 +284,8 @@ Friend Class CommWcfServSingle
             ' WorldSid is the Everyone group. Translate returns the account name in the local
             ' language, which netsh expects after user=.
             Dim loNoLoginSid As SecurityIdentifier = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
-            Dim moNoLoginAccount As NTAccount = CType(loNoLoginSid.Translate(GetType(NTAccount)), NTAccount)
-            If Not moNoLoginAccount Is Nothing Then
+            Dim loNoLoginAccount As NTAccount = CType(loNoLoginSid.Translate(GetType(NTAccount)), NTAccount)
+            If Not loNoLoginAccount Is Nothing Then
                 ' These characters are rejected because they would split or extend the netsh
                 ' command line: space, quote, &, |, <, >, ^ and %.
                 Dim lcUnsafe As Char() = " ""&|<>^%".ToCharArray()
@@ -293,9 +293,9 @@ Friend Class CommWcfServSingle
                     Return False
                 End If
                 If msHostAddr.ToUpper = LOCAL_HOST_ADDR.ToUpper Then
-                    lcsCmd = "netsh http add urlacl http://+:" & miHostPort & msHostUri & " user=" & moNoLoginAccount.Value
+                    lcsCmd = "netsh http add urlacl http://+:" & miHostPort & msHostUri & " user=" & loNoLoginAccount.Value
                 Else
-                    lcsCmd = "netsh http add urlacl http://" & msHostAddr & ":" & miHostPort & msHostUri & " user=" & moNoLoginAccount.Value
+                    lcsCmd = "netsh http add urlacl http://" & msHostAddr & ":" & miHostPort & msHostUri & " user=" & loNoLoginAccount.Value
                 End If
 
                 Return Utils.Shell(lcsCmd, True, 20, True, ProcessWindowStyle.Hidden, True)
@@ -337,7 +337,7 @@ Friend Class CommWcfServSingle
         Try
             ' Chiude eventuali connessioni ancora attive
             If Not wcfSelfHost Is Nothing AndAlso wcfSelfHost.State = CommunicationState.Opened Then
-                Dim ldBeg As DateTime
+                Dim ldEnd As DateTime
 
                 ' Each client is asked to close first, with up to 3 seconds per slot. Only
                 ' then is the host itself closed.
@@ -356,8 +356,8 @@ Friend Class CommWcfServSingle
 
                 ' Polls every 50 ms for up to 5 seconds. The result is True only if the host
                 ' reaches Closed within that time.
-                ldBeg = Date.Now.AddSeconds(5)
-                While ldBeg > Date.Now
+                ldEnd = Date.Now.AddSeconds(5)
+                While ldEnd > Date.Now
                     Thread.Sleep(50)
                     If wcfSelfHost.State = CommunicationState.Closed Then
                         WcfHostClose = True
@@ -462,11 +462,9 @@ Friend Class CommWcfServSingle
                 Else
                     poWcfService = Nothing
                 End If
-                Dim ldBeg As DateTime = Date.Now.AddSeconds(3)
-                Dim liNum As Long
-                While WcfConnection.InstanceUsed(liInstIdx) And ldBeg > Date.Now
+                Dim ldEnd As DateTime = Date.Now.AddSeconds(3)
+                While WcfConnection.InstanceUsed(liInstIdx) And ldEnd > Date.Now
                     Thread.Sleep(50)
-                    liNum += 1
                 End While
 
             End If
@@ -598,7 +596,7 @@ Friend Enum MessType
     LineXmlOut = 13
     LineDbAction = 14
     ''' <summary>
-    ''' Same value as LineDbAction. It marks the highest value.
+    ''' Marks the highest value.
     ''' </summary>
-    LastLineOut = 14
+    LastLineOut = LineDbAction
 End Enum
