@@ -57,9 +57,9 @@ Public Class Ifc8WcfClienClass
     Public Function Init(psConfXml As Object) As Boolean
         Init = True
         If Not String.IsNullOrEmpty(psConfXml(ConfXml.Param)) Then
-            moCommPort.HostAddr() = psConfXml(ConfXml.Param).ToString()
+            moCommPort.HostAddr = psConfXml(ConfXml.Param).ToString()
             ' "local" in any letter case becomes LocalHost.
-            If moCommPort.HostAddr.ToUpper = "LOCAL" Then moCommPort.HostAddr = "LocalHost"
+            If moCommPort.HostAddr.ToUpper = "LOCAL" Then moCommPort.HostAddr = CommWcfServSingle.LOCAL_HOST_ADDR
         Else
             Init = False
         End If
@@ -72,8 +72,8 @@ Public Class Ifc8WcfClienClass
         End If
 
         ' An empty client base address leaves the value set earlier in place.
-        If Not String.IsNullOrEmpty(psConfXml(ConfXml.ClientBaseAddr))
-            moCommPort.ClientBaseAddr() = psConfXml(ConfXml.ClientBaseAddr)
+        If Not String.IsNullOrEmpty(psConfXml(ConfXml.ClientBaseAddr)) Then
+            moCommPort.ClientBaseAddr = psConfXml(ConfXml.ClientBaseAddr)
         End If
 
         ' lHostPort is reused as the parse target. Timeout index 0 is open, 1 is send and 2 is
@@ -118,10 +118,10 @@ Public Class Ifc8WcfClienClass
     <ComVisible(True)>
     Public Property HostUri As String
         Get
-            Return moCommPort.HostUri()
+            Return moCommPort.HostUri
         End Get
         Set(value As String)
-            moCommPort.HostUri() = value
+            moCommPort.HostUri = value
         End Set
     End Property
 

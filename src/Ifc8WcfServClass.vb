@@ -54,9 +54,9 @@ Public Class Ifc8WcfServClass
     Public Function Init(psConfXml As Object) As Boolean
         Init = True
         If Not String.IsNullOrEmpty(psConfXml(ConfXml.Param)) Then
-            moCommPort.HostAddr() = psConfXml(ConfXml.Param).ToString()
+            moCommPort.HostAddr = psConfXml(ConfXml.Param).ToString()
             ' "local" in any letter case becomes LocalHost.
-            If moCommPort.HostAddr.ToUpper = "LOCAL" Then moCommPort.HostAddr = "LocalHost"
+            If moCommPort.HostAddr.ToUpper = "LOCAL" Then moCommPort.HostAddr = CommWcfServSingle.LOCAL_HOST_ADDR
         Else
             Init = False
         End If
@@ -111,10 +111,10 @@ Public Class Ifc8WcfServClass
     <ComVisible(True)>
     Public Property HostUri As String
         Get
-            Return moCommPort.HostUri()
+            Return moCommPort.HostUri
         End Get
         Set(value As String)
-            moCommPort.HostUri() = value
+            moCommPort.HostUri = value
         End Set
     End Property
 
