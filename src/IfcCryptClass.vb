@@ -3,10 +3,9 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 
 ''' <summary>
-''' The GUID literals must equal InterfaceId and EventsId. Changing any GUID breaks registered
-''' COM clients.
+''' Changing any GUID breaks registered COM clients.
 ''' </summary>
-<ComClass(IfcCryptClass.ClassId, "7EDDFF62-68A5-46B5-BBE0-CC32E02D3AC9", "831102AB-07D1-4696-AD66-24AB3D739BAB")> _
+<ComClass(IfcCryptClass.ClassId, IfcCryptClass.InterfaceId, IfcCryptClass.EventsId)> _
 Public Class IfcCryptClass
 #Region "COM Registration Function"
     Public Sub New()

@@ -3,11 +3,10 @@ Imports System.Runtime.InteropServices
 Imports System.Net.NetworkInformation
 
 ''' <summary>
-''' The GUID literals repeat InterfaceId and EventsId and must stay equal to them. Changing any
-''' of the three GUIDs gives the class a new COM identity, and already registered clients no
-''' longer find it.
+''' Changing any of the three GUIDs gives the class a new COM identity, and already registered
+''' clients no longer find it.
 ''' </summary>
-<ComClass(IfcUtilClass.ClassId, "D07BCE21-EDD4-4C10-8C27-FC3E1270DA11", "90C1E9D4-C80A-4701-A9F8-969CEF1B584A")> _
+<ComClass(IfcUtilClass.ClassId, IfcUtilClass.InterfaceId, IfcUtilClass.EventsId)> _
 Public Class IfcUtilClass
 #Region "COM Registration Function"
     ''' <summary>

@@ -8,10 +8,9 @@ Imports System.DirectoryServices.AccountManagement
 
 
 ''' <summary>
-''' These literals must match InterfaceId and EventsId below. All three GUIDs must stay
-''' unchanged for clients that are already registered.
+''' All three GUIDs must stay unchanged for clients that are already registered.
 ''' </summary>
-<ComClass(IfcWinAuthClass.ClassId, "01B98CFB-ACF2-44F6-B79C-251B624AC3CD", "670A2B54-C01B-4E87-8152-1D429A1F5AE9")> _
+<ComClass(IfcWinAuthClass.ClassId, IfcWinAuthClass.InterfaceId, IfcWinAuthClass.EventsId)> _
 Public Class IfcWinAuthClass
 #Region "COM Registration Function"
     Public Sub New()
