@@ -98,8 +98,8 @@ Partial Class IfcCrypt
     End Function
 
 
-    Public Shared Function DpapiGetKey(ByVal piKeyBitLen As Short) As Byte()
-        Dim pyKey(piKeyBitLen - 1) As Byte
+    Public Shared Function DpapiGetKey(ByVal piKeyByteLen As Short) As Byte()
+        Dim pyKey(piKeyByteLen - 1) As Byte
         Dim rnd As RNGCryptoServiceProvider = New RNGCryptoServiceProvider
 
         rnd.GetBytes(pyKey)
