@@ -157,7 +157,7 @@ Public Class Ifc8ComExClass
         Get
             ' Example: after setting "9600,E,8,1,Y" this returns "9600,E,8,1,True", because the
             ' last field comes from Boolean.ToString and not from the "Y" the setter reads.
-            Settings = mtSettings.Rate.ToString & "," & mtSettings.Parity.ToString & "," & _
+            Settings = mtSettings.Rate.ToString & "," & mtSettings.Parity & "," & _
             mtSettings.DataBit.ToString & "," & mtSettings.StopBit.ToString & "," & mtSettings.NonOverlapped.ToString
         End Get
         Set(Value As String)

@@ -122,7 +122,7 @@ Module Utils
         Dim lsVersion As String
 
         loAssembly = System.Reflection.Assembly.GetExecutingAssembly()
-        lsVersion = Diagnostics.FileVersionInfo.GetVersionInfo(loAssembly.Location).FileVersion.ToString
+        lsVersion = Diagnostics.FileVersionInfo.GetVersionInfo(loAssembly.Location).FileVersion
 
         Dim laVer() As String = lsVersion.Split(New Char() {"."})
         Dim lsRet As String = String.Empty
